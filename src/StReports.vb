@@ -1,4 +1,4 @@
-Imports MySql.Data.MySqlClient
+Imports MySqlConnector
 Public Class StReports
     Dim objDB As New POSMySQL.POSControl.CDBUtil
     Dim DateTimeUtil As New POSMySQL.GlobalFunctions.MyDateTime

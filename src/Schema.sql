@@ -1,0 +1,21 @@
+-- Tables that StReports reads, with the columns it reads. Run on a server with lower_case_table_names=1.
+CREATE TABLE ordertransaction (TransactionID int, ComputerID int, ShopID int, TransactionStatusID int, ReceiptID int, SaleDate date);
+CREATE TABLE orderdetail (TransactionID int, ComputerID int, OrderDetailID int, ProductID int, ProductSetType int);
+CREATE TABLE orderdiscountdetail (TransactionID int, ComputerID int, OrderDetailID int, SalePrice decimal(18,4));
+CREATE TABLE products (ProductID int, ProductDeptID int);
+CREATE TABLE productdept (ProductDeptID int, ProductGroupID int);
+CREATE TABLE productgroup (ProductGroupID int, ProductGroupCode varchar(50));
+CREATE TABLE expenseproduct (PMProductGroupCode varchar(50), PMGroupID int);
+CREATE TABLE expensegroupname (PMGroupID int, PMGroupName varchar(100), Ordering int);
+CREATE TABLE document (DocumentID int, ShopID int, DocumentTypeID int, DocumentStatus int, ProductLevelID int, DocumentDate date);
+CREATE TABLE docdetail (DocumentID int, ShopID int, ProductID int, UnitSmallAmount decimal(18,4), ProductNetPrice decimal(18,4), ProductTax decimal(18,4));
+CREATE TABLE documenttype (DocumentTypeID int, ShopID int, LangID int, MovementInStock int);
+CREATE TABLE documenttypegroupvalue (DocumentTypeID int, DocumentTypeGroupID int);
+CREATE TABLE documenttypegroup (DocumentTypeGroupID int, UseAvgCost int);
+CREATE TABLE expenselink (DocumentTypeGroupID int, ExpenseID int);
+CREATE TABLE expense (ExpenseID int, ExpenseName varchar(100), ExcludeVAT int);
+CREATE TABLE materials (MaterialID int, MaterialCode varchar(50), MaterialName varchar(100), MaterialDeptID int, UnitSmallID int);
+CREATE TABLE materialdept (MaterialDeptID int, MaterialDeptCode varchar(50), MaterialDeptName varchar(100), MaterialGroupID int);
+CREATE TABLE materialgroup (MaterialGroupID int, MaterialGroupCode varchar(50), MaterialGroupName varchar(100));
+CREATE TABLE expensematerial (PMMaterialGroupID int, PMGroupID int);
+CREATE TABLE unitsmall (UnitSmallID int, UnitSmallName varchar(50));
