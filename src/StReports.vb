@@ -57,7 +57,7 @@ Public Class StReports
 
         objDB.sqlExecute("Drop Table If Exists DummyMaterialStandardCost_For_ProfitLoss ", objCnn)
 
-        objDB.sqlExecute("create table if not exists DummyMaterialStandardCost_For_ProfitLoss " & _
+        objDB.sqlExecute("create temporary table if not exists DummyMaterialStandardCost_For_ProfitLoss " & _
             "(MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PricePerUnit decimal(18,4), RecTotalPrice decimal(18,4), RecTotalAmount decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
         strsql = "select m.MaterialID,b.TotalPrice,b.TotalAmount,b.BeginningPricePerUnit,b.PricePerUnit,b.RecTotalPrice,b.RecTotalAmount from Materials m left outer join DummyMaterialStandardCost b ON m.MaterialID=b.MaterialID"
         objDB.sqlExecute("insert into DummyMaterialStandardCost_For_ProfitLoss " & strsql, objCnn)
@@ -117,7 +117,7 @@ Public Class StReports
 
         objDB.sqlExecute("Drop Table If Exists DummyMaterialStandardCost_For_ProfitLoss ", objCnn)
 
-        objDB.sqlExecute("create table if not exists DummyMaterialStandardCost_For_ProfitLoss " & _
+        objDB.sqlExecute("create temporary table if not exists DummyMaterialStandardCost_For_ProfitLoss " & _
             "(MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PricePerUnit decimal(18,4), RecTotalPrice decimal(18,4), RecTotalAmount decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
         strsql = "select m.MaterialID,b.TotalPrice,b.TotalAmount,b.BeginningPricePerUnit,b.PricePerUnit,b.RecTotalPrice,b.RecTotalAmount from Materials m left outer join DummyMaterialStandardCost b ON m.MaterialID=b.MaterialID"
         objDB.sqlExecute("insert into DummyMaterialStandardCost_For_ProfitLoss " & strsql, objCnn)

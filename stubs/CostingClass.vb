@@ -3,7 +3,7 @@
 Namespace CostingClass.pRoMiSeCosting
     Public Class CostClass
         Public Sub MaterialStdCost(ByVal TableName As String, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection)
-            Dim strsql As String = "Drop Table If Exists " & TableName & "; create table " & TableName & _
+            Dim strsql As String = "Drop Table If Exists " & TableName & "; create temporary table " & TableName & _
                 " (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PricePerUnit decimal(18,4), RecTotalPrice decimal(18,4), RecTotalAmount decimal(18,4), PRIMARY KEY (MaterialID)); " & _
                 "insert into " & TableName & " select MaterialID, BeginAmount*BeginPrice+RecPrice, BeginAmount+RecAmount, BeginPrice, IFNULL((BeginAmount*BeginPrice+RecPrice)/NULLIF(BeginAmount+RecAmount,0),0), RecPrice, RecAmount from " & _
                 "(select b.ProductID As MaterialID, SUM(IF(a.DocumentDate < @StartDate, b.UnitSmallAmount*dt.MovementInStock, 0)) As BeginAmount, " & _

@@ -51,6 +51,25 @@ Public Class StReportsTests
     End Sub
 
     <Fact>
+    Public Sub AnotherConnectionDoesNotShareTheWorkTableOfARunningReport()
+        Dim CnnString As String = Db.Cnn.ConnectionString & ";Database=" & Db.Cnn.Database
+        Using Locker As New MySqlConnection(CnnString), Other As New MySqlConnection(CnnString)
+            Locker.Open()
+            Other.Open()
+            ' The detail waits at its last query with its work table filled, where another run would drop and refill it.
+            Db.DB.sqlExecute("LOCK TABLES unitsmall WRITE", Locker)
+            Dim Detail = Task.Run(Function() Reports.ProfitLossDataDetail(0, 0, 11, 2026, "'2026-11-01'", "'2026-12-01'", 1, "", "V", Db.Cnn))
+            Do Until Detail.IsCompleted OrElse Db.DB.List("SELECT 1 FROM information_schema.processlist WHERE State='Waiting for table metadata lock'", Other).Rows.Count > 0
+            Loop
+            Dim Missing As Exception = Record.Exception(Function() Db.DB.List("SELECT * FROM DummyMaterialStandardCost_For_ProfitLoss", Other))
+            Db.DB.sqlExecute("UNLOCK TABLES", Locker)
+
+            Assert.IsType(Of MySqlException)(Missing)
+            Assert.Equal(650D, Sum(Detail.Result, "TotalPrice", "MaterialName='Beef'"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ProfitLossDataDetailFiltersByExpenseAndPMGroupAndOrdersAsAsked()
         Dim Detail As DataTable = Reports.ProfitLossDataDetail(1, 0, 11, 2026, "'2026-11-01'", "'2026-12-01'", 1, "", "V", Db.Cnn)
         Assert.Equal(-550D, Sum(Detail, "TotalPrice", "MaterialName='Beef'"))
