@@ -14,7 +14,9 @@ Public Class StReportsTests
     End Function
 
     Private Sub AssertDummyTablesGone()
-        Assert.Equal(0, Db.DB.List("SHOW TABLES LIKE 'dummy%'", Db.Cnn).Rows.Count)
+        For Each Table As String In {"DummyMaterialStandardCost", "DummyMaterialStandardCost_For_ProfitLoss"}
+            Assert.Throws(Of MySqlException)(Function() Db.DB.List("SELECT 1 FROM " & Table, Db.Cnn))
+        Next
     End Sub
 
     <Fact>
